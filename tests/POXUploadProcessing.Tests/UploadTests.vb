@@ -17,12 +17,14 @@ Public Class UploadTests
         Loop
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(root.FullName, "bin", "POXUploadProcessing.exe") & """ " & arguments)
         start.UseShellExecute = False
+        start.RedirectStandardError = True
         start.EnvironmentVariables("XDG_CONFIG_HOME") = home
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         start.EnvironmentVariables("KPORT_SESSION_FILE") = sessionFile
         Using program As Process = Process.Start(start)
+            Dim errors As Task(Of String) = program.StandardError.ReadToEndAsync()
             Assert.True(program.WaitForExit(120000), "the upload did not end")
-            Assert.Equal(0, program.ExitCode)
+            Assert.True(program.ExitCode = 0, errors.Result)
         End Using
         Return Path.Combine(home, "JalroRio")
     End Function
