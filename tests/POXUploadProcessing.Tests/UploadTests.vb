@@ -55,6 +55,14 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub TheFirstBlankLineEndsTheSessionData()
+        Dim folder As String = Upload("Header" & vbLf & "@S1" & vbLf & "1,97,62,36.5,0,14" & vbLf & vbLf & "2,94,57,36.6,0,11" & vbLf & "@S2" & vbLf, "1 COM4")
+        AssertCompleted(folder)
+        Assert.Equal({"1 97 62 36.5 0 14"}, File.ReadAllLines(Path.Combine(folder, "ProcessedDataFile.txt")))
+        Assert.Equal({"Header", "@S1 Duration#1"}, File.ReadAllLines(Path.Combine(folder, "SessionInfo.txt")))
+    End Sub
+
+    <Fact>
     Public Sub ADeviceErrorLeavesItsMessageInErrorTxtAndNoCompletedTxt()
         Dim folder As String = Upload(Nothing, "17 COM3")
         Assert.Contains("<error><msg>", File.ReadAllText(Path.Combine(folder, "Error.txt")))
