@@ -143,6 +143,8 @@ namespace MireRa
             }
             else
             {
+                LoginDetails.CurrentCustomerID = LoginDetails.CustomerID;
+                LoginDetails.CurrentRoleID = LoginDetails.RoleID;
                 TestSelection window = new TestSelection();
                 window.Owner = ParentWindow.ParentScreen;
                 window.Show();

@@ -508,7 +508,7 @@ namespace MireRa
                 if (Convert.ToBoolean(chkRememberMe.IsChecked))
                 {
                     var userstore = System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
-                    var savefolder = new System.IO.IsolatedStorage.IsolatedStorageFileStream("LANTAVEL", FileMode.Create, userstore);
+                    var savefolder = new System.IO.IsolatedStorage.IsolatedStorageFileStream("VTX", FileMode.Create, userstore);
                     StreamWriter writer = new StreamWriter(savefolder);
                     if (Application.Current.Properties[0] != null)
                     {

@@ -718,13 +718,14 @@ namespace MireRa
                 request.ContentType = "application/json";
                 request.Timeout = 200000;
                 request.Method = "POST";
+                AuthenticationHeaderValue AuthHeader = Common.GetAuthHeader();
+                request.Headers.Add("Authorization", AuthHeader.ToString());
                 using (var streamWriter = new System.IO.StreamWriter(request.GetRequestStream()))
                 {
                     streamWriter.Write(PostDataGlobal);
                     streamWriter.Close();
                 }
                 string responseValue = string.Empty;
-                AuthenticationHeaderValue AuthHeader = Common.GetAuthHeader();
                 using (var response = request.GetResponse() as HttpWebResponse)
                 {
                     using (var streamReader = new System.IO.StreamReader(response.GetResponseStream()))
