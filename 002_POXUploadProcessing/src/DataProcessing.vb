@@ -928,10 +928,13 @@ Public Class DataProcessing
                           End Sub)
             End If
         Catch ex As Exception
+            Using wr As New StreamWriter(File.Open(strErrorFile, FileMode.OpenOrCreate))
+                wr.WriteLine(ex.Message)
+            End Using
         Finally
-            ' This runs whether the parse succeeded or threw. The Catch discards the exception and
-            ' the process always exits with code 0, so success shows only as Completed.txt and
-            ' failure as its absence.
+            ' This runs whether the parse succeeded or threw. The Catch writes the exception's
+            ' message to Error.txt and the process always exits with code 0, so success shows as
+            ' Completed.txt and failure as Error.txt.
             Me.Invoke(Sub()
                           Environment.Exit(0)
                       End Sub)
