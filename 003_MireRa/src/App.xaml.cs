@@ -72,7 +72,7 @@ namespace MireRa
                         WindowsIdentity identity = System.Security.Principal.WindowsIdentity.GetCurrent();
                         if (identity != null)
                         {                   
-                            List<System.Security.Claims.Claim> claims = new List<System.Security.Claims.Claim>(principal.UserClaims);
+                            List<System.Security.Claims.Claim> claims = new List<System.Security.Claims.Claim>(principal.Claims);
                             System.Security.Claims.Claim sidClaim = claims.Find(p => p.Value.Contains("S-1-5-32-544"));
 
                             if (sidClaim == null)
@@ -97,7 +97,7 @@ namespace MireRa
                 if (reader != null)
                 {
                     Application.Current.Properties[0] = reader.ReadLine();
-                    Application.Current.Properties[1] = reader.ReadLine();
+                    Application.Current.Properties[1] = Common.UnprotectText(reader.ReadLine());
                     Application.Current.Properties[2] = reader.ReadLine();
                 }
                 reader.Close();
@@ -116,15 +116,17 @@ namespace MireRa
         {
             try
             {
-                IsolatedStorageFile storage = IsolatedStorageFile.GetUserStoreForAssembly();
+                IsolatedStorageFile storage = AppDomain.CurrentDomain.ActivationContext != null ? IsolatedStorageFile.GetUserStoreForApplication() : IsolatedStorageFile.GetUserStoreForAssembly();
                 var writer = new StreamWriter(new IsolatedStorageFileStream("VTX", FileMode.Create, storage));
-                // FileMode.Create has already truncated the file, so when key 0 is null the saved
-                // settings end up empty.
+                // FileMode.Create has already truncated the file, so when keys 0 and 2 are null the
+                // saved settings end up empty.
                 if (Application.Current.Properties[0] != null)
                 {
                     writer.WriteLine(Application.Current.Properties[0].ToString());
-                    writer.WriteLine(Application.Current.Properties[1].ToString());
+                    writer.WriteLine(Common.ProtectText(Convert.ToString(Application.Current.Properties[1])));
                 }
+                if (Application.Current.Properties[2] != null)
+                    writer.WriteLine(Application.Current.Properties[2].ToString());
                 writer.Flush();
                 writer.Close();
             }

@@ -142,6 +142,12 @@ namespace MireRa
 
         private void client_DownloadFileCompleted(object sender, System.ComponentModel.AsyncCompletedEventArgs e)
         {
+            if (e.Error != null)
+            {
+                MessageBox.Show(e.Error.Message, "Error");
+                this.Close();
+                return;
+            }
             System.Diagnostics.ProcessStartInfo Info = new System.Diagnostics.ProcessStartInfo(DownloadFile);
             System.Diagnostics.Process.Start(Info);
 

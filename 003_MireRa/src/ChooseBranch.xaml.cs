@@ -69,7 +69,7 @@ namespace MireRa
                 this.Width = LoginDetails.WindowWidth;
             }
 
-            ExitApplication = false;
+            ExitApplication = true;
 
             cmbChooseBranch.Items.Clear();
             if (LoginDetails.chooseBranchList.Count != 0)
@@ -104,8 +104,19 @@ namespace MireRa
             httpClient.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
             response = httpClient.GetAsync(LoginDetails.APIBaseURL + "/api/app/ChooseBranchSave?customerLoginID=" + UrlEncode(LoginDetails.CustomerLoginID) + "&customerID=" + UrlEncode(cmbChooseBranch.SelectedValue.ToString())).Result;
             string result = response.Content.ReadAsStringAsync().Result.ToString();
-            responseObject = JsonConvert.DeserializeObject<JObject>(result);
-            JObject customer = (JObject)responseObject["customer"];
+            responseObject = response.StatusCode == System.Net.HttpStatusCode.OK ? JsonConvert.DeserializeObject<JObject>(result) : null;
+            JObject customer = responseObject?["customer"] as JObject;
+            if (customer == null)
+            {
+                ExitApplication = true;
+                ErrorInfoWindow errorWindow = new ErrorInfoWindow();
+                errorWindow.Owner = this;
+                errorWindow.Header = "Error";
+                errorWindow.Message = "Something went wrong. Please try again after some time.";
+                errorWindow.WindowType = 0;
+                errorWindow.ShowDialog();
+                return;
+            }
             string CustomerID = cmbChooseBranch.SelectedValue.ToString();
             string CustomerName = Convert.ToString(customer.GetValue("FirstName")) + " "
                                                          + Convert.ToString(customer.GetValue("LastName"));

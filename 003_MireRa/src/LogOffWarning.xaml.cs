@@ -32,6 +32,7 @@ namespace MireRa
             timer.Interval = new TimeSpan(0, 0, 1);
             timer.Tick += Timer_Tick;
             timer.Start();
+            Closed += (s, args) => timer.Stop();
         }
 
         bool hasSelectionChanged = false;

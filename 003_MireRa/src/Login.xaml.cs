@@ -106,7 +106,7 @@ namespace MireRa
                 }
             }
 
-            if (LoginDetails.ForceUpdate)
+            if (LoginDetails.ForceUpdate && Application.Current.Properties[2] == null)
             {
                 CheckVersion window = new CheckVersion();
                 window.Owner = this;
@@ -117,13 +117,13 @@ namespace MireRa
                 Environment.Exit(0);
             }
 
-            if (LoginDetails.RecommendUpdate)
+            if (LoginDetails.RecommendUpdate && Application.Current.Properties[2] == null)
             {
                 CheckVersion window = new CheckVersion();
                 window.Owner = this;
                 window.Message = "There is a new version available for download.\nCurrent Version: " + LoginDetails.APPVersion + "\n  Latest Version: " + LoginDetails.LatestVersion;
                 window.Header = "Update Available";
-                window.LatestVersion = "Update Available";
+                window.LatestVersion = LoginDetails.LatestVersion.ToString();
                 window.WindowType = 1;
                 window.ShowDialog();
                 LoginDetails.RecommendUpdate = false;
@@ -161,7 +161,19 @@ namespace MireRa
 
         private void backgroundWorker2_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
-            if (LoginDetails.AvailableBranch > 1)
+            if (e.Error != null)
+            {
+                ErrorInfoWindow errorWindow = new ErrorInfoWindow();
+                errorWindow.Owner = this;
+                errorWindow.Header = "Login Unsuccessful";
+                errorWindow.Message = "Something went wrong. Please try again after some time.";
+                errorWindow.WindowType = 0;
+                errorWindow.ShowDialog();
+                btnLogin.IsEnabled = true;
+                Loader.Visibility = Visibility.Hidden;
+                return;
+            }
+            if (LoginDetails.AvailableBranch > 1 && LoginDetails.RoleID != 2 && LoginDetails.RoleID != 16)
             {
                 ExitApplication = false;
                 if (WindowState == WindowState.Maximized)
@@ -196,7 +208,7 @@ namespace MireRa
             }
             else
             {
-                if (LoginDetails.LinkedCustomerID == "0")
+                if (LoginDetails.LinkedCustomerID == "0" || LoginDetails.RoleID == 2 || LoginDetails.RoleID == 16)
                 {
                     LoginDetails.CurrentCustomerID = LoginDetails.CustomerID;
                     LoginDetails.CurrentRoleID = LoginDetails.RoleID;
@@ -255,7 +267,7 @@ namespace MireRa
                     LogInSuccess = false;
                     ErrorString = responseData;
                 }
-                else if (responseData == ((int)HttpStatusCode.InternalServerError).ToString())
+                else if (response.StatusCode == HttpStatusCode.InternalServerError)
                 {
                     LogInSuccess = false;
                     ErrorString = responseData;
@@ -271,6 +283,11 @@ namespace MireRa
 
         private void backgroundWorker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null)
+            {
+                LogInSuccess = false;
+                ErrorString = "Something went wrong. Please try again after some time.";
+            }
             if (LogInSuccess)
             {
                 if (Convert.ToBoolean(chkRememberMe.IsChecked))
@@ -507,13 +524,13 @@ namespace MireRa
             {
                 if (Convert.ToBoolean(chkRememberMe.IsChecked))
                 {
-                    var userstore = System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
+                    var userstore = AppDomain.CurrentDomain.ActivationContext != null ? System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForApplication() : System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
                     var savefolder = new System.IO.IsolatedStorage.IsolatedStorageFileStream("VTX", FileMode.Create, userstore);
                     StreamWriter writer = new StreamWriter(savefolder);
                     if (Application.Current.Properties[0] != null)
                     {
                         writer.WriteLine(Application.Current.Properties[0].ToString());
-                        writer.WriteLine(Application.Current.Properties[1].ToString());
+                        writer.WriteLine(Common.ProtectText(Application.Current.Properties[1].ToString()));
                     }
                     writer.Flush();
                     writer.Close();
@@ -521,7 +538,7 @@ namespace MireRa
                 else
                 {
                     Application.Current.Properties[0] = null;
-                    var userstore = System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
+                    var userstore = AppDomain.CurrentDomain.ActivationContext != null ? System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForApplication() : System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
                     userstore.Remove();
                 }
             }

@@ -114,7 +114,7 @@ namespace MireRa
                 checkVersion.Owner = this;
                 checkVersion.Message = "There is a new version available for download." + "\n" + "Current Version: " + LoginDetails.APPVersion + "\n" + "  Latest Version: " + LoginDetails.LatestVersion;
                 checkVersion.Header = "Update Available";
-                checkVersion.LatestVersion = "Update Available";
+                checkVersion.LatestVersion = LoginDetails.LatestVersion.ToString();
                 checkVersion.WindowType = 1;
                 checkVersion.ShowDialog();
                 // Cleared so the reminder shows once per run, even if this window opens again.
@@ -237,7 +237,7 @@ namespace MireRa
                     // dialog appears.
                     ErrorString = result;
                 }
-                else if (result == 500.ToString())
+                else if (response.StatusCode == HttpStatusCode.InternalServerError)
                 {
                     LogInSuccess = false;
                     ErrorString = result;
@@ -389,7 +389,7 @@ namespace MireRa
                         if (streamReaderD != null)
                         {
                             System.Windows.Application.Current.Properties[0] = streamReaderD.ReadLine();
-                            System.Windows.Application.Current.Properties[1] = streamReaderD.ReadLine();
+                            System.Windows.Application.Current.Properties[1] = Common.UnprotectText(streamReaderD.ReadLine());
                         }
                         streamReaderD.Close();
 
@@ -401,7 +401,7 @@ namespace MireRa
                     if (System.Windows.Application.Current.Properties[0] != null)
                     {
                         streamWriterD.WriteLine(System.Windows.Application.Current.Properties[0].ToString());
-                        streamWriterD.WriteLine(System.Windows.Application.Current.Properties[1].ToString());
+                        streamWriterD.WriteLine(Common.ProtectText(System.Windows.Application.Current.Properties[1].ToString()));
                         streamWriterD.WriteLine(System.Windows.Application.Current.Properties[2].ToString());
                     }
                     else
@@ -415,12 +415,12 @@ namespace MireRa
                 }
                 else
                 {
-                    System.IO.IsolatedStorage.IsolatedStorageFile _isolatedStorageFile = System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
+                    System.IO.IsolatedStorage.IsolatedStorageFile _isolatedStorageFile = AppDomain.CurrentDomain.ActivationContext == null ? System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly() : System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForApplication();
                     System.IO.StreamWriter streamWriterD = new System.IO.StreamWriter(new System.IO.IsolatedStorage.IsolatedStorageFileStream("VTX", System.IO.FileMode.Create, _isolatedStorageFile));
                     if (System.Windows.Application.Current.Properties[0] != null)
                     {
                         streamWriterD.WriteLine(System.Windows.Application.Current.Properties[0].ToString());
-                        streamWriterD.WriteLine(System.Windows.Application.Current.Properties[1].ToString());
+                        streamWriterD.WriteLine(Common.ProtectText(System.Windows.Application.Current.Properties[1].ToString()));
                         System.Windows.Application.Current.Properties[2] = null;
                     }
                     streamWriterD.Flush();
@@ -443,6 +443,11 @@ namespace MireRa
         /// </summary>
         private void backgroundWorker1_RunWorkerCompleted(object sender, System.ComponentModel.RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null)
+            {
+                LogInSuccess = false;
+                ErrorString = "Something went wrong. Please try again after some time.";
+            }
             if (LogInSuccess)
             {
                 if (WindowState == WindowState.Maximized)
@@ -565,12 +570,26 @@ namespace MireRa
 
         #region Backgroundworker2
         /// <summary>
-        /// Routes on LinkedCustomerID alone; RoleID is not consulted on this path. It saves the
-        /// current size and persists the preferred-screen choice after opening the next screen.
+        /// Routes as backgroundWorker1_RunWorkerCompleted does: RoleID 2 or 16, or a
+        /// LinkedCustomerID of "0", goes to TestSelection, and otherwise ChooseEdition opens. It
+        /// saves the current size and persists the preferred-screen choice after opening the next
+        /// screen. A failed device list request is shown and the form resets.
         /// </summary>
         private void backgroundWorker2_RunWorkerCompleted(object sender, System.ComponentModel.RunWorkerCompletedEventArgs e)
         {
-            if (LoginDetails.LinkedCustomerID == "0")
+            if (e.Error != null)
+            {
+                ErrorInfoWindow errorInfoWindow = new ErrorInfoWindow();
+                errorInfoWindow.Owner = this;
+                errorInfoWindow.Header = "Login Unsuccessful";
+                errorInfoWindow.Message = "Something went wrong. Please try again after some time.";
+                errorInfoWindow.WindowType = 0;
+                errorInfoWindow.ShowDialog();
+                btnLoginViaLoginCode.IsEnabled = true;
+                this.Loader.Visibility = Visibility.Hidden;
+                return;
+            }
+            if (LoginDetails.LinkedCustomerID == "0" || LoginDetails.RoleID == 2 || LoginDetails.RoleID == 16)
             {
                 ExitApplication = false;
                 LoginDetails.CurrentCustomerID = LoginDetails.CustomerID;

@@ -68,6 +68,7 @@ namespace MireRa
             info.Arguments = "21";
             p.StartInfo = info;
             p.Start();
+            p.Dispose();
            
         }
 

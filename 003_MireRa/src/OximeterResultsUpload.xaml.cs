@@ -328,6 +328,8 @@ namespace MireRa
                 GridProcessing.Visibility = System.Windows.Visibility.Visible;
                 GridProcessingInfo.Visibility = System.Windows.Visibility.Visible;
                 GridPrimary.Visibility = System.Windows.Visibility.Hidden;
+                BackgroundWorker1.DoWork -= BackgroundWorker1_DoWork;
+                BackgroundWorker1.RunWorkerCompleted -= BackgroundWorker1_RunWorkerCompleted;
                 BackgroundWorker1.DoWork += new System.ComponentModel.DoWorkEventHandler(BackgroundWorker1_DoWork);
                 BackgroundWorker1.RunWorkerCompleted += new System.ComponentModel.RunWorkerCompletedEventHandler(BackgroundWorker1_RunWorkerCompleted);
                 BackgroundWorker1.WorkerSupportsCancellation = true;
@@ -351,11 +353,11 @@ namespace MireRa
             string strStatusNoOfRecordsProcessedFile = BasePath + "\\StatusNoOfRecordsProcessed.txt";
             string strStatusFilesProcessedFile = BasePath + "\\StatusFilesProcessed.txt";
 
-            // Only Completed.txt or Error.txt ends this loop. Completed.txt is tested first, so if
-            // both files exist the run counts as a success.
+            // Completed.txt, Error.txt or the helper's exit without Completed.txt ends this loop.
+            // Completed.txt is tested first, so if both files exist the run counts as a success.
             while (!File.Exists(sStatusShowFileTransferCompleted))
             {
-                if (File.Exists(sStatusErrorFile))
+                if (File.Exists(sStatusErrorFile) || (sProcess.HasExited && !File.Exists(sStatusShowFileTransferCompleted)))
                 {
                     Class.Common.LogActivity("Reading ID : " + Class.PatientDetails.ReadingID + " Something went wrong in Data Processing.");
                     Class.Common.LogLineBreak();

@@ -50,7 +50,7 @@ namespace MireRa
         BackgroundWorker backgroundWorker2 = new BackgroundWorker();
         /// <summary>
         /// Set by backgroundWorker2 after the POST. It is true only when the body is "true" in any
-        /// letter case. This class never reads it.
+        /// letter case. The completed handler reports success only when it is set.
         /// </summary>
         public bool HoldSuccess;
 
@@ -142,6 +142,12 @@ namespace MireRa
         /// <param name="e"></param>
         private void backgroundWorker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null || objPlaceOrderOnHold == null)
+            {
+                System.Windows.MessageBox.Show(e.Error != null ? e.Error.GetBaseException().Message : "Something went wrong. Please try again after some time.", "Error");
+                Close();
+                return;
+            }
             // This runs on the UI thread, so the labels can be set directly.
             ReadingIDValue.Content = objPlaceOrderOnHold.placeOrderOnHold.ReadingID;
             PatientName.Content = objPlaceOrderOnHold.placeOrderOnHold.Patient_FirstName + " " + objPlaceOrderOnHold.placeOrderOnHold.Patient_LastName;
@@ -298,6 +304,16 @@ namespace MireRa
         /// <param name="e"></param>
         private void backgroundWorker2_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            // A failed post has already been shown, except an error before the response, shown
+            // here. The buttons come back so the user can try again or cancel.
+            if (e.Error != null || !HoldSuccess)
+            {
+                if (e.Error != null) System.Windows.MessageBox.Show(e.Error.Message, "Error");
+                this.btnPlaceOnHold.IsEnabled = true;
+                this.btnCancel.IsEnabled = true;
+                Loader.Visibility = Visibility.Hidden;
+                return;
+            }
             ErrorInfoWindow infodialog = new ErrorInfoWindow();
             infodialog.Owner = this;
             infodialog.Header = "Success";

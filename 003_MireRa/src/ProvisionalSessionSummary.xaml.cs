@@ -134,16 +134,22 @@ namespace MireRa
                 string outData2 = response.Content.ReadAsStringAsync().Result.ToString();
                 dsComboBoxSource = (DataSet)((JObject)JObject.Parse(outData2)).ToObject(typeof(DataSet));
             }
+            else
+            {
+                throw new HttpRequestException("Something went wrong. Please try again after some time.");
+            }
         }
         private void backgroundWorker_Loading_DoWork(object sender, DoWorkEventArgs e)
         {
             try
             {
-                this.Dispatcher.BeginInvoke(
-                DispatcherPriority.Normal,
+                // The lookup request runs here on the worker thread. The grids are then built on
+                // the UI thread, and Invoke waits for them, so a failure in either reaches the catch
+                // below and the loader hides only after the work is done.
+                BindDropDownLists();
+                this.Dispatcher.Invoke(
                  (Action)(() =>
                  {
-                     BindDropDownLists();
                      int SessionCount = 1;
                      string currentMergedSessionCount = "";
                      int errSN = 1;
@@ -411,7 +417,7 @@ namespace MireRa
                      {
                          btnUpload.Visibility = Visibility.Hidden;
                      }
-                 }));
+                 }), DispatcherPriority.Normal);
             }
             catch (Exception ex)
             {

@@ -50,7 +50,7 @@ namespace MireRa
         BackgroundWorker backgroundWorker2 = new BackgroundWorker();
         /// <summary>
         /// Set by whichever post worker ran last. It is true only for a body of "true" in any
-        /// letter case. It is not read in this class.
+        /// letter case. Each completed handler reports success only when it is set.
         /// </summary>
         public bool HoldSuccess;
         /// <summary>
@@ -150,6 +150,12 @@ namespace MireRa
         /// <param name="e"></param>
         private void backgroundWorker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null || objReleaseOrderFromHold == null)
+            {
+                System.Windows.MessageBox.Show(e.Error != null ? e.Error.GetBaseException().Message : "Something went wrong. Please try again after some time.", "Error");
+                Close();
+                return;
+            }
             ReadingIDValue.Content = objReleaseOrderFromHold.releaseOrderFromHold.ReadingID;
             PatientName.Content = objReleaseOrderFromHold.releaseOrderFromHold.Patient_FirstName + " " + objReleaseOrderFromHold.releaseOrderFromHold.Patient_LastName;
             // The calendar floor becomes the current release date, so the picker offers only that
@@ -284,6 +290,16 @@ namespace MireRa
         /// <param name="e"></param>
         private void backgroundWorker2_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            // A body other than "true" has already been shown; a failed request is shown here.
+            // The buttons come back so the user can try again or cancel.
+            if (e.Error != null || !HoldSuccess)
+            {
+                if (e.Error != null) System.Windows.MessageBox.Show(e.Error.Message, "Error");
+                this.btnReleaseFromHold.IsEnabled = true;
+                this.btnCancel.IsEnabled = true;
+                Loader.Visibility = Visibility.Hidden;
+                return;
+            }
             ErrorInfoWindow infodialog = new ErrorInfoWindow();
             infodialog.Owner = this;
             infodialog.Header = "Success";
@@ -354,7 +370,8 @@ namespace MireRa
                 }
                 else
                 {
-                    // The date Cancel and the window Cancel stay disabled while the post runs.
+                    // Save, the date Cancel and the window Cancel stay disabled while the post runs.
+                    this.btnSaveAndKeepOnHold.IsEnabled = false;
                     this.btnCancelDate.IsEnabled = false;
                     this.btnCancel.IsEnabled = false;
                     Loader.Visibility = Visibility.Visible;
@@ -436,6 +453,15 @@ namespace MireRa
         /// <param name="e"></param>
         private void backgroundWorker3_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null || !HoldSuccess)
+            {
+                if (e.Error != null) System.Windows.MessageBox.Show(e.Error.Message, "Error");
+                this.btnSaveAndKeepOnHold.IsEnabled = true;
+                this.btnCancelDate.IsEnabled = true;
+                this.btnCancel.IsEnabled = true;
+                Loader.Visibility = Visibility.Hidden;
+                return;
+            }
             ErrorInfoWindow infodialog = new ErrorInfoWindow();
             infodialog.Owner = this;
             infodialog.Header = "Success";

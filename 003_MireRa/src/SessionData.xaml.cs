@@ -92,6 +92,7 @@ namespace MireRa
 
             client.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
             response = client.GetAsync(LoginDetails.APIBaseURL + "/api/app/" + "POXSessionDataReport?sessionID=" + SessionID + "&readingID=" + ReadingID).Result;
+            response.EnsureSuccessStatusCode();
 
             var content = response.Content.ReadAsStringAsync().Result;
             // The response must be a DataSet with at least three tables in this order: readings,
@@ -113,11 +114,23 @@ namespace MireRa
 
         }
         /// <summary>
-        /// Runs on the UI thread after DoWork finishes. It expects at least one row in both the
-        /// order and session tables.
+        /// Runs on the UI thread after DoWork finishes. A failed request or parse is shown and the
+        /// grid stays hidden; otherwise it expects at least one row in both the order and session
+        /// tables.
         /// </summary>
         private void backgroundWorker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null)
+            {
+                ErrorInfoWindow objError = new ErrorInfoWindow();
+                objError.Owner = this;
+                objError.Header = "Error";
+                objError.Message = "Something Went Wrong." + Environment.NewLine + e.Error.GetBaseException().Message;
+                objError.WindowType = 0;
+                objError.ShowDialog();
+                Loader.Visibility = Visibility.Hidden;
+                return;
+            }
             DataRow drOrderDetails = dtOrderDetails.Rows[0];
             PatientName.Content = Convert.ToString(drOrderDetails["PatientFirstName"]) + " " + Convert.ToString(drOrderDetails["PatientLastName"]);
             PhysicianName.Content = Convert.ToString(drOrderDetails["PhysicianFirstName"]) + " " + Convert.ToString(drOrderDetails["PhysicianLastName"]);
@@ -230,7 +243,7 @@ namespace MireRa
                 dataRow[0] = Convert.ToDateTime(dataRow[0]).ToString(@" MM\/dd\/yyyy HH:mm:ss");
                 csvContent.AppendLine(string.Join(",", dataRow));
             }
-            this.Cursor = System.Windows.Input.Cursors.None;
+            this.Cursor = System.Windows.Input.Cursors.Arrow;
             System.Windows.Forms.SaveFileDialog saveFile = new System.Windows.Forms.SaveFileDialog();
             saveFile.FileName = "POXSessionData_" + SessionID + "_" + DateTime.Now.ToString("HHmmss") + ".csv";
             saveFile.Filter = "Files(*.csv)|*.csv";

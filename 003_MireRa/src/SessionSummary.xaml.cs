@@ -419,6 +419,7 @@ namespace MireRa
             HttpResponseMessage response = new HttpResponseMessage();
             client.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
             response = client.GetAsync(LoginDetails.APIBaseURL + "/api/app/GetPOXSessionSummary?readingID=" + this.ReadingID ).Result;
+            response.EnsureSuccessStatusCode();
             if (response.StatusCode == HttpStatusCode.OK)
             {
                 string PostResultGeneratePayLoad = response.Content.ReadAsStringAsync().Result.ToString();
@@ -438,8 +439,8 @@ namespace MireRa
             dtSource.Columns.Add("ProfoxHourlyReportTooltip");
             dtSource.Columns.Add("SummaryReportTooltip");
             // Session rows are read from table 1 of the response, and table 0 is not used. If the
-            // call was not OK or returned one table, the loop never runs and the grid is bound
-            // with no rows.
+            // call returned one table, the loop never runs and the grid is bound with no rows. A
+            // call that was not OK ends here, and the completed handler shows the error.
             for (int i = 1; i < dsSource.Tables.Count; i++)
             {
                 DataTable dt = new DataTable();
@@ -512,6 +513,8 @@ namespace MireRa
         }
         private void backgroundWorker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null)
+                MessageBox.Show(e.Error.GetBaseException().Message, "Error");
             dgv_SessionSummary.Visibility = Visibility.Visible;
             Loader_Main.Visibility = Visibility.Hidden;
             dgv_SessionSummary.Visibility = Visibility.Visible;
@@ -557,6 +560,7 @@ namespace MireRa
                 else
                     responseSummaryReport = client.GetAsync(LoginDetails.APIBaseURL + "/api/app/Reports?readingID=" + ReadingID + "&sessionID=" + SelectdSessionID + "&reportReference=POXSummary").Result;
             }
+            responseSummaryReport.EnsureSuccessStatusCode();
             backgroundWorkerSummaryReport.ReportProgress(100);
         }
         private void backgroundWorkerSummaryReport_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
@@ -586,17 +590,29 @@ namespace MireRa
             saveFileDialog1.Filter = "Files(*.pdf)|*.pdf";
             saveFileDialog1.AddExtension = true;
             saveFileDialog1.DefaultExt = ".pdf";
-            // If the dialog is cancelled, the downloaded report is dropped without being written.
-            if (saveFileDialog1.ShowDialog() == System.Windows.Forms.DialogResult.OK)
+            // A failed request is shown and nothing is saved. If the dialog is cancelled, the
+            // downloaded report is dropped without being written.
+            if (e.Error != null)
+            {
+                MireRa.ErrorInfoWindow cw1 = new MireRa.ErrorInfoWindow();
+                cw1.Owner = this;
+                cw1.Header = "Error";
+                cw1.Message = "Something Went Wrong." + Environment.NewLine + e.Error.GetBaseException().Message;
+                cw1.WindowType = 0;
+                cw1.ShowDialog();
+            }
+            else if (saveFileDialog1.ShowDialog() == System.Windows.Forms.DialogResult.OK)
             {
                 try
                 {
+                    bool fileSaved = true;
                     try
                     {
                         File.WriteAllBytes(saveFileDialog1.FileName, responseSummaryReport.Content.ReadAsByteArrayAsync().Result);
                     }
                     catch (Exception ex)
                     {
+                        fileSaved = false;
                         MireRa.ErrorInfoWindow cw1 = new MireRa.ErrorInfoWindow();
                         cw1.Owner = this;
                         cw1.Header = "Error";
@@ -606,15 +622,18 @@ namespace MireRa
                     }
 
 
-                    MireRa.ErrorInfoWindow cw = new MireRa.ErrorInfoWindow();
-                    cw.Owner = this;
-                    cw.Message = "Summary Report is saved at " + saveFileDialog1.FileName + Environment.NewLine + "Do you want to open it?";
-                    cw.Header = "Summary Report : Reading ID - " + this.ReadingID; ;
-                    cw.WindowType = 1;
-                    cw.ShowDialog();
-                    if (cw.WindowResult == 1)
+                    if (fileSaved)
                     {
-                        Process.Start(saveFileDialog1.FileName);
+                        MireRa.ErrorInfoWindow cw = new MireRa.ErrorInfoWindow();
+                        cw.Owner = this;
+                        cw.Message = "Summary Report is saved at " + saveFileDialog1.FileName + Environment.NewLine + "Do you want to open it?";
+                        cw.Header = "Summary Report : Reading ID - " + this.ReadingID; ;
+                        cw.WindowType = 1;
+                        cw.ShowDialog();
+                        if (cw.WindowResult == 1)
+                        {
+                            Process.Start(saveFileDialog1.FileName);
+                        }
                     }
                 }
                 catch

@@ -108,17 +108,31 @@ namespace MireRa
                 }
             }
 
+            response.EnsureSuccessStatusCode();
             File.WriteAllBytes(strReporFile, response.Content.ReadAsByteArrayAsync().Result);
             Cursor.Current = Cursors.WaitCursor;
             backgroundWorker2.ReportProgress(100);
         }
 
         /// <summary>
-        /// Raised back on the UI thread, so the ActiveX viewer and labels can be touched here.
+        /// Raised back on the UI thread, so the ActiveX viewer and labels can be touched here. If
+        /// the form was closed meanwhile, the report written after its close is removed; a failed
+        /// download is shown and the form closes.
         /// </summary>
         private void backgroundWorker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
             Cursor.Current = Cursors.Default;
+            if (IsDisposed || !Visible)
+            {
+                if (File.Exists(strReporFile)) File.Delete(strReporFile);
+                return;
+            }
+            if (e.Error != null)
+            {
+                MessageBox.Show(e.Error.GetBaseException().Message, "Error");
+                Close();
+                return;
+            }
             axAcroPDF2.Visible = true;
             axAcroPDF2.LoadFile(strReporFile);
             // "FitH" fits the page width to the viewer.

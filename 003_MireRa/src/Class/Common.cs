@@ -6,6 +6,7 @@ using System.IO;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Reflection;
+using System.Security.Cryptography;
 using System.Text;
 using Newtonsoft.Json;
 
@@ -63,6 +64,31 @@ namespace MireRa.Class
                 }
             }
             return Process.GetProcessesByName(processName).Length == 0;
+        }
+
+        /// <summary>
+        /// The remembered password is saved in the "VTX" store encrypted for the current Windows
+        /// user, as base64 on one line.
+        /// </summary>
+        public static string ProtectText(string text)
+        {
+            return Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(text), null, DataProtectionScope.CurrentUser));
+        }
+
+        /// <summary>
+        /// Reads a line written by ProtectText. A line that does not decrypt, such as a password
+        /// saved in plain text before, or none at all, is returned as it stands.
+        /// </summary>
+        public static string UnprotectText(string text)
+        {
+            try
+            {
+                return Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(text), null, DataProtectionScope.CurrentUser));
+            }
+            catch (Exception)
+            {
+                return text;
+            }
         }
 
         /// <summary>
