@@ -328,8 +328,8 @@ namespace MireRa
                 GridProcessing.Visibility = System.Windows.Visibility.Visible;
                 GridProcessingInfo.Visibility = System.Windows.Visibility.Visible;
                 GridPrimary.Visibility = System.Windows.Visibility.Hidden;
-                BackgroundWorker1.DoWork -= BackgroundWorker1_DoWork;
-                BackgroundWorker1.RunWorkerCompleted -= BackgroundWorker1_RunWorkerCompleted;
+                BackgroundWorker1.DoWork -= new System.ComponentModel.DoWorkEventHandler(BackgroundWorker1_DoWork);
+                BackgroundWorker1.RunWorkerCompleted -= new System.ComponentModel.RunWorkerCompletedEventHandler(BackgroundWorker1_RunWorkerCompleted);
                 BackgroundWorker1.DoWork += new System.ComponentModel.DoWorkEventHandler(BackgroundWorker1_DoWork);
                 BackgroundWorker1.RunWorkerCompleted += new System.ComponentModel.RunWorkerCompletedEventHandler(BackgroundWorker1_RunWorkerCompleted);
                 BackgroundWorker1.WorkerSupportsCancellation = true;
