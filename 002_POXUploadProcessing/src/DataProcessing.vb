@@ -152,7 +152,7 @@ Public Class DataProcessing
     Private Sub AxKPortCtrl1_DataAvailable(ByVal sender As Object, ByVal e As AxKPortLib._IKPortCtrlEvents_DataAvailableEvent) Handles AxKPortCtrl1.DataAvailable
         Try
             Dim dt As New DataTable
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 ' Device 21 records have 236 fields: 6 status fields, then 10 accelerometer
                 ' samples of x, y and z in columns 6 to 35, then 200 wave samples in columns 36 to
                 ' 235 (6 + 30 + 200 = 236).
@@ -395,7 +395,7 @@ Public Class DataProcessing
                 dt.Columns(233).ColumnName = "Wave_197"
                 dt.Columns(234).ColumnName = "Wave_198"
                 dt.Columns(235).ColumnName = "Wave_199"
-            ElseIf Val(DeviceValue = 17) Then
+            ElseIf DeviceValue = 17 Then
                 ' Device 17 has the six common fields plus ETCO2Percent; every other device uses
                 ' the six common fields only.
                 For i = 0 To 6
@@ -429,7 +429,7 @@ Public Class DataProcessing
             ' on the next assignment, and the Finally block then ends the run without
             ' Completed.txt.
             Dim segmentName As String = Me.lblStatus.Text.Split(":")(0).Replace("Record", "").Replace("Segment", "").Trim
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 ' Device 21 shows real progress against the record count; other devices have no
                 ' count, so the bar runs as a marquee.
                 TempWaveFileProgressBar.Invoke(Sub()
@@ -442,7 +442,7 @@ Public Class DataProcessing
                                                    TempWaveFileProgressBar.MarqueeAnimationSpeed = 30
                                                End Sub)
             End If
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 ' Only device 21 writes the record count to StatusNoOfRecords.txt.
                 Using wr As New StreamWriter(File.Open(strStatusNoOfRecordsFile, FileMode.OpenOrCreate))
                     wr.WriteLine(TempWaveFileProgressBar.Maximum)
@@ -488,7 +488,7 @@ Public Class DataProcessing
                             If bFirstRecord Then
                                 ' The accelerometer file headers are written once, at the first
                                 ' session marker, and only for device 21.
-                                If Val(DeviceValue = 21) Then
+                                If DeviceValue = 21 Then
                                     'New Sensor Added
                                     sw2.WriteLine("#Raw data " & DateTime.Now.ToString("MM_dd_yyyy"))
                                     ' Visual Basic strings have no escape sequences, so this
@@ -502,7 +502,7 @@ Public Class DataProcessing
                                 readText = reader.ReadLine()
                                 bFirstRecord = False
                             Else
-                                If Val(DeviceValue = 21) Then
+                                If DeviceValue = 21 Then
                                     TempWaveFileProgressBar.Invoke(Sub()
                                                                        ' Value goes up once per session marker after the
                                                                        ' first, against a maximum taken from the record
@@ -537,7 +537,7 @@ Public Class DataProcessing
                                 dr.Item(i) = arrValues(i)
                             Next
 
-                            If Val(DeviceValue = 21) Then
+                            If DeviceValue = 21 Then
                                 ' Device 21 joins its fields with tabs, which CreateDreamFinalFile
                                 ' later turns into spaces. Other devices join with spaces straight
                                 ' away.
@@ -769,7 +769,7 @@ Public Class DataProcessing
                                 dt.Rows.Add(dr)
 
                             Else
-                                If Val(DeviceValue <> 17) Then
+                                If DeviceValue <> 17 Then
                                     lstProcessedSessionData.Add(dr("StartTag") & separatorCSharp & dr("Spo2") & separatorCSharp & dr("PR") & separatorCSharp & dr("Temperature") & separatorCSharp & dr("ETCO2") & separatorCSharp & dr("RR"))
                                 Else
                                     lstProcessedSessionData.Add(dr("StartTag") & separatorCSharp & dr("Spo2") & separatorCSharp & dr("PR") & separatorCSharp & dr("Temperature") & separatorCSharp & dr("ETCO2") & separatorCSharp & dr("RR") & separatorCSharp & dr("ETCO2Percent"))
@@ -797,7 +797,7 @@ Public Class DataProcessing
             Next
 
             dt.Dispose()
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 PythonProgressBar.Invoke(Sub()
                                              PythonProgressBar.Maximum = 3
                                              PythonProgressBar.Value = 0
@@ -808,7 +808,7 @@ Public Class DataProcessing
                                          End Sub)
             End If
             ' Creating Files for Python
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 Dim prs As New Process
                 Dim startInfo As New ProcessStartInfo()
                 startInfo.CreateNoWindow = True
@@ -856,7 +856,7 @@ Public Class DataProcessing
             End Using
             ' The respiratory-rate output is needed only by CreateDreamFinalFile, so it is awaited
             ' after the sleep file and the session info have been written.
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 While Not File.Exists(strRespRateFile)
 
                 End While
@@ -870,7 +870,7 @@ Public Class DataProcessing
                     ws.WriteLine("2")
                 End Using
             End If
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 CreateDreamFinalFile()
             Else
                 ' Other devices run no external analysis; the parsed records are written as the
@@ -908,7 +908,7 @@ Public Class DataProcessing
             Using writer As New StreamWriter(File.Open(strCmpletedFile, FileMode.OpenOrCreate))
             End Using
 
-            If Val(DeviceValue = 21) Then
+            If DeviceValue = 21 Then
                 Me.Invoke(Sub()
                               TempWaveFileProgressBar.Value = 0
                               PythonProgressBar.Value = 0
