@@ -76,8 +76,6 @@ Public Class DataProcessing
         DeleteFile(strSleepStateFile)
         DeleteFile(strRespRateFile)
         DeleteFile(strppg_datFile)
-        DeleteFile(strppg_datFile)
-        DeleteFile(strACC_dataFile)
         DeleteFile(strACC_dataFile)
         DeleteFile(strProcessedDataFile)
         DeleteFile(strSesssionInfoFile)
@@ -120,11 +118,10 @@ Public Class DataProcessing
 
         End Using
         LastStatusUpdateDate = Now
-        Dim upload As Object
         If DeviceValue = 21 Then
-            upload = Me.AxKPortCtrl1.UploadData("", Me.DeviceValue, Me.Protocol, "1", 0)
+            Me.AxKPortCtrl1.UploadData("", Me.DeviceValue, Me.Protocol, "1", 0)
         Else
-            upload = Me.AxKPortCtrl1.UploadData(ComPort, Me.DeviceValue, Me.Protocol, "1", 0)
+            Me.AxKPortCtrl1.UploadData(ComPort, Me.DeviceValue, Me.Protocol, "1", 0)
         End If
         Cursor = Cursors.WaitCursor
     End Sub
@@ -421,7 +418,6 @@ Public Class DataProcessing
             End If
 
             Dim dr As DataRow
-            Dim intRowIndex As Integer = 0
             Dim bFirstRecord As Boolean = True
             ' For device 21 the last status text must have the form "Record N: ...". The part
             ' before the colon, with "Record" or "Segment" removed, becomes the progress maximum;
@@ -471,8 +467,6 @@ Public Class DataProcessing
                     ' device but written only for device 21.
                     Dim sw As New StreamWriter(File.Open(strppg_datFile, FileMode.OpenOrCreate))
                     Dim sw2 As New StreamWriter(File.Open(strACC_dataFile, FileMode.OpenOrCreate))
-                    Dim CurrentSessionName As String = readText
-                    Dim CurrentSessionNameNew As String = readText
 
                     ' ReadLine returns Nothing at the end of the stream, and Convert.ToString
                     ' turns that into "". Parsing therefore stops at the end of the data or at the
@@ -524,8 +518,6 @@ Public Class DataProcessing
                                 readText = reader.ReadLine()
                             End If
                             intCurrentSessionRecordCounter = 0
-                            CurrentSessionName = readText
-                            CurrentSessionNameNew = readText
                         Else
                             ' Create a new row from selected text file lines
                             dr = dt.NewRow()
@@ -1131,7 +1123,6 @@ Public Class DataProcessing
         ElseIf deviceId = 23 Then
             protocolId = "11"
         Else
-            'EOL_10
             protocolId = 1
         End If
         Return protocolId
