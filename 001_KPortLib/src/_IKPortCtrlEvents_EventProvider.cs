@@ -20,26 +20,8 @@ namespace KPortLib
         private void Init()
         {
             IConnectionPoint point = null;
-            byte[] buffer1 = new byte[0x10];
-            buffer1[0] = 15;
-            buffer1[1] = 0xe3;
-            buffer1[2] = 0x81;
-            buffer1[3] = 0x8c;
-            buffer1[4] = 0xa7;
-            buffer1[5] = 0xed;
-            buffer1[6] = 0xc6;
-            buffer1[7] = 0x44;
-            buffer1[8] = 160;
-            buffer1[9] = 0xbf;
-            buffer1[10] = 0xe9;
-            buffer1[11] = 0xff;
-            buffer1[12] = 0x3d;
-            buffer1[13] = 0x76;
-            buffer1[14] = 0x5f;
-            buffer1[15] = 0x54;
-            // These 16 bytes form the interface ID of the event interface whose connection point
-            // is looked up.
-            Guid riid = new Guid(buffer1);
+            // The interface ID of the event interface whose connection point is looked up.
+            Guid riid = typeof(_IKPortCtrlEvents).GUID;
             // If this throws, m_ConnectionPoint stays null, so the next add_ call tries Init
             // again.
             this.m_ConnectionPointContainer.FindConnectionPoint(ref riid, out point);
