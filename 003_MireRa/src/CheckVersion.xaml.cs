@@ -133,10 +133,10 @@ namespace MireRa
 
         private void client_DownloadProgressChanged(object sender, DownloadProgressChangedEventArgs e)
         {
-            var myDouble1 = double.Parse(e.BytesReceived.ToString());
-            var myDouble2 = double.Parse(e.TotalBytesToReceive.ToString());
+            var bytesReceived = double.Parse(e.BytesReceived.ToString());
+            var totalBytes = double.Parse(e.TotalBytesToReceive.ToString());
 
-            var downloadPercentage = (myDouble1 / myDouble2) * 100;
+            var downloadPercentage = (bytesReceived / totalBytes) * 100;
             RecommendedProgress.Content = "Download - " + int.Parse(Math.Truncate(downloadPercentage).ToString()) + " %";
         }
 

@@ -103,7 +103,7 @@ namespace MireRa
 
             httpClient.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
             response = httpClient.GetAsync(LoginDetails.APIBaseURL + "/api/app/ChooseBranchSave?customerLoginID=" + UrlEncode(LoginDetails.CustomerLoginID) + "&customerID=" + UrlEncode(cmbChooseBranch.SelectedValue.ToString())).Result;
-            string result = response.Content.ReadAsStringAsync().Result.ToString();
+            string result = response.Content.ReadAsStringAsync().Result;
             responseObject = response.StatusCode == System.Net.HttpStatusCode.OK ? JsonConvert.DeserializeObject<JObject>(result) : null;
             JObject customer = responseObject?["customer"] as JObject;
             if (customer == null)

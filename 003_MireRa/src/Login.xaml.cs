@@ -193,7 +193,7 @@ namespace MireRa
                 client.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
                 response = client.GetAsync(LoginDetails.APIBaseURL + "/api/app/ChooseBranch?customerLoginID=" + UrlEncode(LoginDetails.CustomerLoginID)).Result; if (response.StatusCode == System.Net.HttpStatusCode.OK)
                 {
-                    string responseData = response.Content.ReadAsStringAsync().Result.ToString(); dataSource = (DataSet)JObject.Parse(responseData).ToObject(typeof(DataSet));
+                    string responseData = response.Content.ReadAsStringAsync().Result; dataSource = (DataSet)JObject.Parse(responseData).ToObject(typeof(DataSet));
                     foreach (DataRow row in dataSource.Tables[0].Rows)
                     {
                         comboBoxSource objcomboBoxSource = new comboBoxSource();
@@ -252,7 +252,7 @@ namespace MireRa
             client.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
             response = client.GetAsync(LoginDetails.APIBaseURL + "/api/app/Login?username=" + UrlEncode(LoginName) + "&password=" + UrlEncode(Password) ?? "").Result;
 
-            string responseData = response.Content.ReadAsStringAsync().Result.ToString();
+            string responseData = response.Content.ReadAsStringAsync().Result;
 
             if (response.StatusCode == System.Net.HttpStatusCode.OK)
             {
@@ -395,7 +395,7 @@ namespace MireRa
                             client.DefaultRequestHeaders.Authorization = Common.GetAuthHeader();
                             response = client.GetAsync(LoginDetails.APIBaseURL + "/api/app/ChooseBranch?customerLoginID=" + UrlEncode(LoginDetails.CustomerLoginID)).Result; if (response.StatusCode == System.Net.HttpStatusCode.OK)
                             {
-                                string responseDatanew = response.Content.ReadAsStringAsync().Result.ToString(); dataSource = (DataSet)JObject.Parse(responseDatanew).ToObject(typeof(DataSet));
+                                string responseDatanew = response.Content.ReadAsStringAsync().Result; dataSource = (DataSet)JObject.Parse(responseDatanew).ToObject(typeof(DataSet));
                                 foreach (DataRow row in dataSource.Tables[0].Rows)
                                 {
                                     comboBoxSource objcomboBoxSource = new comboBoxSource();

@@ -217,7 +217,7 @@ namespace MireRa
 
             response = HttpClient.GetAsync(LoginDetails.APIBaseURL + "/api" + "/app" + "/SignInViaSignInCode" + "?" + "signInCode=" + SignInCode ?? "").Result;
 
-            string result = response.Content.ReadAsStringAsync().Result.ToString();
+            string result = response.Content.ReadAsStringAsync().Result;
 
             if (response.StatusCode == HttpStatusCode.OK)
             {

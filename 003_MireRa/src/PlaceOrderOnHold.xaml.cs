@@ -125,7 +125,7 @@ namespace MireRa
             if (res.StatusCode == HttpStatusCode.OK)
             {
                 //Read the content result
-                string response = res.Content.ReadAsStringAsync().Result.ToString();
+                string response = res.Content.ReadAsStringAsync().Result;
 
                 //Deserialize the data to object
                 objPlaceOrderOnHold = JObject.Parse(response).ToObject<placeOrderOnHoldRoot>();

@@ -131,8 +131,8 @@ namespace MireRa
             response = client.GetAsync(MireRa.Class.LoginDetails.APIBaseURL + "/api/app/GetPOXTestConditionFIO2LPM").Result;
             if (response.StatusCode == HttpStatusCode.OK)
             {
-                string outData2 = response.Content.ReadAsStringAsync().Result.ToString();
-                dsComboBoxSource = (DataSet)((JObject)JObject.Parse(outData2)).ToObject(typeof(DataSet));
+                string responseData = response.Content.ReadAsStringAsync().Result;
+                dsComboBoxSource = (DataSet)JObject.Parse(responseData).ToObject(typeof(DataSet));
             }
             else
             {

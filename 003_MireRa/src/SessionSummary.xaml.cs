@@ -422,7 +422,7 @@ namespace MireRa
             response.EnsureSuccessStatusCode();
             if (response.StatusCode == HttpStatusCode.OK)
             {
-                string PostResultGeneratePayLoad = response.Content.ReadAsStringAsync().Result.ToString();
+                string PostResultGeneratePayLoad = response.Content.ReadAsStringAsync().Result;
                 dsSource = (DataSet)JObject.Parse(PostResultGeneratePayLoad).ToObject(typeof(DataSet));
             }
             // The columns are added on every run, so this worker must run only once per window
