@@ -116,7 +116,7 @@ namespace MireRa
         {
             try
             {
-                IsolatedStorageFile storage = AppDomain.CurrentDomain.ActivationContext != null ? IsolatedStorageFile.GetUserStoreForApplication() : IsolatedStorageFile.GetUserStoreForAssembly();
+                IsolatedStorageFile storage = Common.GetUserStore();
                 var writer = new StreamWriter(new IsolatedStorageFileStream("VTX", FileMode.Create, storage));
                 // FileMode.Create has already truncated the file, so when keys 0 and 2 are null the
                 // saved settings end up empty.

@@ -524,7 +524,7 @@ namespace MireRa
             {
                 if (Convert.ToBoolean(chkRememberMe.IsChecked))
                 {
-                    var userstore = AppDomain.CurrentDomain.ActivationContext != null ? System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForApplication() : System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
+                    var userstore = Common.GetUserStore();
                     var savefolder = new System.IO.IsolatedStorage.IsolatedStorageFileStream("VTX", FileMode.Create, userstore);
                     StreamWriter writer = new StreamWriter(savefolder);
                     if (Application.Current.Properties[0] != null)
@@ -538,7 +538,7 @@ namespace MireRa
                 else
                 {
                     Application.Current.Properties[0] = null;
-                    var userstore = AppDomain.CurrentDomain.ActivationContext != null ? System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForApplication() : System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly();
+                    var userstore = Common.GetUserStore();
                     userstore.Remove();
                 }
             }

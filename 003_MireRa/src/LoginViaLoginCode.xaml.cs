@@ -415,7 +415,7 @@ namespace MireRa
                 }
                 else
                 {
-                    System.IO.IsolatedStorage.IsolatedStorageFile _isolatedStorageFile = AppDomain.CurrentDomain.ActivationContext == null ? System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly() : System.IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForApplication();
+                    System.IO.IsolatedStorage.IsolatedStorageFile _isolatedStorageFile = Common.GetUserStore();
                     System.IO.StreamWriter streamWriterD = new System.IO.StreamWriter(new System.IO.IsolatedStorage.IsolatedStorageFileStream("VTX", System.IO.FileMode.Create, _isolatedStorageFile));
                     if (System.Windows.Application.Current.Properties[0] != null)
                     {

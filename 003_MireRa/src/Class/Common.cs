@@ -3,6 +3,7 @@ using System.Configuration;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.IO;
+using System.IO.IsolatedStorage;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Reflection;
@@ -89,6 +90,15 @@ namespace MireRa.Class
             {
                 return text;
             }
+        }
+
+        /// <summary>
+        /// The store that holds "VTX": the application's store when the app runs deployed with an
+        /// activation context, else the assembly's, as startup reads it.
+        /// </summary>
+        public static IsolatedStorageFile GetUserStore()
+        {
+            return AppDomain.CurrentDomain.ActivationContext != null ? IsolatedStorageFile.GetUserStoreForApplication() : IsolatedStorageFile.GetUserStoreForAssembly();
         }
 
         /// <summary>
